@@ -1,0 +1,26 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace Controls
+Partial Public Class ContactsList
+
+    '''<summary>
+    '''ContactsListView control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ContactsListView As Global.System.Web.UI.WebControls.ListView
+
+    '''<summary>
+    '''ContactsSource control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ContactsSource As Global.System.Web.UI.WebControls.ObjectDataSource
+End Class
+End Namespace

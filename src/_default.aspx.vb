@@ -1,0 +1,11 @@
+Public Class _default
+    Inherits System.Web.UI.Page
+
+    ''' <summary>
+    ''' Nothing is done on load; the page renders its markup only.
+    ''' </summary>
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+
+    End Sub
+
+End Class
