@@ -10,7 +10,7 @@ Partial Public Class AppointmentList
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents AppointmentListDocument As Global.Microdesign.UI.Mobile.Controls.Document
+    Protected WithEvents AppointmentListDocument As Global.CylaTia.Clients.WebMail.Mobile.Document
 
     '''<summary>
     '''AppointmentListPage control.
@@ -19,7 +19,7 @@ Partial Public Class AppointmentList
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents AppointmentListPage As Global.Microdesign.UI.Mobile.Controls.Page
+    Protected WithEvents AppointmentListPage As Global.CylaTia.Clients.WebMail.Mobile.Page
 
     '''<summary>
     '''DateRange control.
@@ -28,7 +28,7 @@ Partial Public Class AppointmentList
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents DateRange As Global.Microdesign.UI.Mobile.Controls.SelectMenu
+    Protected WithEvents DateRange As Global.CylaTia.Clients.WebMail.Mobile.SelectMenu
 
     '''<summary>
     '''StartDate control.
@@ -37,7 +37,7 @@ Partial Public Class AppointmentList
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents StartDate As Global.Microdesign.UI.Mobile.Controls.DatePicker
+    Protected WithEvents StartDate As Global.CylaTia.Clients.WebMail.Mobile.DatePicker
 
     '''<summary>
     '''AppointmentListView control.

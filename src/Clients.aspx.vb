@@ -1,7 +1,7 @@
 Imports System.Web.UI
 
 Partial Public Class Clients
-    Inherits Page
+    Inherits System.Web.UI.Page
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If (Me.Request.HttpMethod = "POST") Then

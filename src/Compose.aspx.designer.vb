@@ -10,7 +10,7 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Document1 As Global.Document
+    Protected WithEvents Document1 As Global.CylaTia.Clients.WebMail.Mobile.Document
 
     '''<summary>
     '''ComposePage control.
@@ -19,7 +19,7 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ComposePage As Global.Page
+    Protected WithEvents ComposePage As Global.CylaTia.Clients.WebMail.Mobile.Page
 
     '''<summary>
     '''ToRecipients control.
@@ -28,7 +28,7 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ToRecipients As Global.TextBox
+    Protected WithEvents ToRecipients As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''Subject control.
@@ -37,7 +37,7 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Subject As Global.TextBox
+    Protected WithEvents Subject As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''CcRecipients control.
@@ -46,7 +46,7 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents CcRecipients As Global.TextBox
+    Protected WithEvents CcRecipients As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''BccRecipients control.
@@ -55,7 +55,7 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents BccRecipients As Global.TextBox
+    Protected WithEvents BccRecipients As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''Body control.
@@ -64,7 +64,7 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Body As Global.TextBox
+    Protected WithEvents Body As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''Feedback control.
@@ -73,5 +73,5 @@ Partial Public Class Compose
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Feedback As Global.FeedbackMessage
+    Protected WithEvents Feedback As Global.CylaTia.Clients.WebMail.Mobile.FeedbackMessage
 End Class

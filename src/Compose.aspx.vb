@@ -87,7 +87,7 @@ Public Class Compose
                         rootPath = CType(Session("POSTOFFICE_ROOT_PATH"), String)
                     End If
 
-                    Attachments.AddUploadedAttachments(AuthenticatedUser.Mailbox, AuthenticatedUser.Postoffice,
+                    CylaTia.Clients.WebMail.Attachments.AddUploadedAttachments(AuthenticatedUser.Mailbox, AuthenticatedUser.Postoffice,
                                         sId, Request, Response, rootPath)
                 Case "REMOVE-ATTACHMENT"
                     Dim sAttachment As String = ParseRequestArgument("Attachment", SessionValidation.ArgumentShape.AlphaNumeric, "")
@@ -103,7 +103,7 @@ Public Class Compose
                     End If
 
                     ' Removal always targets the Drafts folder of the draft named by sId.
-                    Attachments.RemoveAttachment(AuthenticatedUser.Postoffice, AuthenticatedUser.Mailbox,
+                    CylaTia.Clients.WebMail.Attachments.RemoveAttachment(AuthenticatedUser.Postoffice, AuthenticatedUser.Mailbox,
                                                      "\Drafts", sId, sIds, Response, rootPath)
                 Case Else
                     Response.Write("Bad Command")

@@ -10,7 +10,7 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents LoginPage As Global.CylaTia.Clients.Web.Page
+    Protected WithEvents LoginPage As Global.CylaTia.Clients.WebMail.Mobile.Page
 
     '''<summary>
     '''ClientLanguage control.
@@ -19,7 +19,7 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ClientLanguage As Global.CylaTia.Clients.WebMail.SelectMenu
+    Protected WithEvents ClientLanguage As Global.CylaTia.Clients.WebMail.Mobile.SelectMenu
 
     '''<summary>
     '''Username control.
@@ -28,7 +28,7 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Username As Global.CylaTia.Clients.WebMail.TextBox
+    Protected WithEvents Username As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''Password control.
@@ -37,7 +37,7 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Password As Global.CylaTia.Clients.WebMail.TextBox
+    Protected WithEvents Password As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''Key control.
@@ -46,7 +46,7 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Key As Global.CylaTia.Clients.WebMail.TextBox
+    Protected WithEvents Key As Global.CylaTia.Clients.WebMail.Mobile.TextBox
 
     '''<summary>
     '''PersistentLogin control.
@@ -55,7 +55,7 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents PersistentLogin As Global.CylaTia.Clients.WebMail.CheckBox
+    Protected WithEvents PersistentLogin As Global.CylaTia.Clients.WebMail.Mobile.CheckBox
 
     '''<summary>
     '''Feedback control.
@@ -64,5 +64,5 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Feedback As Global.CylaTia.Clients.WebMail.FeedbackMessage
+    Protected WithEvents Feedback As Global.CylaTia.Clients.WebMail.Mobile.FeedbackMessage
 End Class

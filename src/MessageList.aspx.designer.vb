@@ -11,7 +11,7 @@ Partial Public Class MessageList
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents MessageListDocument As Global.CylaTia.Clients.Web.Document
+    Protected WithEvents MessageListDocument As Global.CylaTia.Clients.WebMail.Mobile.Document
 
     '''<summary>
     '''MessageListPage control.
@@ -20,7 +20,7 @@ Partial Public Class MessageList
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents MessageListPage As Global.CylaTia.Clients.Web.Page
+    Protected WithEvents MessageListPage As Global.CylaTia.Clients.WebMail.Mobile.Page
 
     '''<summary>
     '''MessagesListView control.
