@@ -12,7 +12,7 @@ export CYLATIA_DATA=${CYLATIA_DATA:-$run/data}
 export MONO_IOMAP=all
 
 if [ "${NO_BUILD:-}" != 1 ]; then
-  dotnet build "$root/src/CylaTiaClientsWebMailMobile.vbproj" -nologo -v quiet
+  dotnet build "$root/src/CylaTiaClientsWebMailMobile.vbproj" -nologo -v quiet -clp:ErrorsOnly
 fi
 mkdir -p "$run/tmp"
 [ -d "$CYLATIA_DATA" ] || cp -r "$root/stubs/data" "$CYLATIA_DATA"
