@@ -123,20 +123,15 @@ Public Class Browser
         Return Read(_Client.PostAsync(Url, oForm).Result)
     End Function
 
-    ''' <summary>
-    ''' Signs in and returns the form tokens that pages with forms carry.
-    ''' </summary>
-    Public Function SignIn(Optional ByVal Username As String = "alice", Optional ByVal Password As String = "alice-pass") As String
+    Public Sub SignIn(Optional ByVal Username As String = "alice", Optional ByVal Password As String = "alice-pass")
         Post("Login.aspx", "Login", "1", "Username", Username, "Password", Password)
-        Return Get_Tokens()
-    End Function
+    End Sub
 
     ''' <summary>
-    ''' The ME_SID and ME_VALIDATIONTOKEN of the session, read from the options form.
+    ''' The form tokens that a page's form carries, as name and value pairs for Post.
     ''' </summary>
-    Public Function Get_Tokens() As String
-        Dim sPage As String = [Get]("Options.aspx")
-        Return "ME_SID=" & FieldValue(sPage, "ME_SID") & "&ME_VALIDATIONTOKEN=" & FieldValue(sPage, "ME_VALIDATIONTOKEN")
+    Public Shared Function Tokens(ByVal Page As String) As String()
+        Return {"ME_SID", FieldValue(Page, "ME_SID"), "ME_VALIDATIONTOKEN", FieldValue(Page, "ME_VALIDATIONTOKEN")}
     End Function
 
     Public Shared Function FieldValue(ByVal Page As String, ByVal Name As String) As String

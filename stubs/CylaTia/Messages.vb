@@ -250,7 +250,7 @@ Namespace CylaTia.Messages
         Public Property SaveToSentItems As Boolean
 
         Public Property Subject As String
-        Public Property Body As String
+        Public Property Body As String = ""
         Public Property FromRecipients As String
         Public Property ToRecipients As String
         Public Property CCRecipients As String
