@@ -35,7 +35,7 @@ Namespace CylaTia.Messages
         ''' Changes whenever a message of the folder is added, removed or flagged.
         ''' </summary>
         Friend Function FolderStamp(ByVal Folder As String) As Long
-            If Not Directory.Exists(Folder) Then Return 0
+            If Not Directory.Exists(Folder) Then Return -1
             Dim lStamp As Long = Directory.GetLastWriteTimeUtc(Folder).Ticks
             If File.Exists(FlagsFile(Folder)) Then lStamp = Math.Max(lStamp, File.GetLastWriteTimeUtc(FlagsFile(Folder)).Ticks)
             Return lStamp
