@@ -43,7 +43,7 @@ Public Class NotesDataSource
                     ' server's current local time.
                     If Row.Item("MessageDate") IsNot DBNull.Value AndAlso Not String.IsNullOrEmpty(Row.Item("MessageDate")) Then
                         NewNote.MessageDate = CDate(Row.Item("MessageDate"))
-                        NewNote.MessageDate.AddHours(UserUtcOffset * -1)
+                        NewNote.MessageDate = NewNote.MessageDate.AddMinutes(UserUtcOffset * -1)
                     Else
                         NewNote.MessageDate = Now
                     End If
