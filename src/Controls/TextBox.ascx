@@ -3,6 +3,6 @@
 <%= string.IsNullOrEmpty(Label) ? "" : "<label for=\"" + ID + "\">" + Label + "</label>" %>
 <%= Multiline == "True"
     ? "<textarea id=\"" + ID + "\" name=\"" + ID + "\" placeholder=\"" + Placeholder + "\"" + (Focused ? " autofocus=\"autofocus\"" : "") + (Enabled ? "" : " disabled=\"disabled\"") + ">" + Value + "</textarea>"
-    : "<input type=\"" + Type + "\" id=\"" + ID + "\" name=\"" + ID + "\" value=\"" + Value + "\" placeholder=\"" + Placeholder + "\"" + (Focused ? " autofocus=\"autofocus\"" : "") + (Enabled ? "" : " disabled=\"disabled\"") + (Multiple ? " multiple=\"multiple\"" : "") + " />" %>
+    : "<input type=\"" + Type + "\" id=\"" + ID + "\" name=\"" + ID + "\" value=\"" + (Value ?? "").Replace("\"", "&quot;") + "\" placeholder=\"" + Placeholder + "\"" + (Focused ? " autofocus=\"autofocus\"" : "") + (Enabled ? "" : " disabled=\"disabled\"") + (Multiple ? " multiple=\"multiple\"" : "") + " />" %>
 <asp:PlaceHolder ID="_AssociatedContentPlaceholder" runat="server" />
 </div>
