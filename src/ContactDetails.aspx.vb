@@ -115,7 +115,7 @@ Public Class ContactDetails
 
                 ElseIf Not Item Is Nothing Then
 
-                    _ContactDisplayName = MessageList.WebPrep_Subject(Item.GetProperty(Me.ItemId, "PR_DISPLAY_NAME"))
+                    _ContactDisplayName = MessageList.WebPrep_String(Item.GetProperty(Me.ItemId, "PR_DISPLAY_NAME"))
 
                 End If
 

@@ -1,0 +1,2 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="CylaTia.Clients.WebMail.Mobile.ContactsListPage" %>
+<m:ContactsList ID="ContactsList" runat="server" />
