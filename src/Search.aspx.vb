@@ -109,7 +109,7 @@ Public Class MobileSearchPage
                 ItemDetailsUrl = String.Empty
 
             Case Else
-                ItemDetailsUrl = String.Format("ReadMessage.aspx?Folder={0}&Message={1}&TS={2}", Item.FolderPath, Item.ItemId, Now.Ticks)
+                ItemDetailsUrl = String.Format("ReadMessage.aspx?Folder={0}&Message={1}&TS={2}", Server.UrlEncode(Item.FolderPath), Item.ItemId, Now.Ticks)
         End Select
 
         Return ItemDetailsUrl

@@ -299,12 +299,13 @@ Namespace CylaTia.Clients.Web
         End Function
 
         ''' <summary>
-        ''' The time zones of this machine, by display name.
+        ''' The time zones of this machine, by offset and id such as "(UTC+01:00) Europe/Berlin":
+        ''' display names are not unique on every machine.
         ''' </summary>
         Public Function GetTimeZoneList(ByVal Context As Object) As Dictionary(Of String, String)
             Dim oList As New Dictionary(Of String, String)
             For Each oZone As TimeZoneInfo In TimeZoneInfo.GetSystemTimeZones()
-                oList(oZone.DisplayName) = oZone.Id
+                oList(String.Format("(UTC{0}{1:hh\:mm}) {2}", If(oZone.BaseUtcOffset < TimeSpan.Zero, "-", "+"), oZone.BaseUtcOffset, oZone.Id)) = oZone.Id
             Next
             Return oList
         End Function

@@ -147,7 +147,7 @@ Namespace CylaTia.Clients.Web
         ''' <summary>
         ''' Checks the request's Token for its AuthId (of Provider, Facebook when not given) and
         ''' answers a status; returns "mailbox@postoffice" when the token was granted for a mailbox
-        ''' of the postoffice, else "".
+        ''' of the postoffice, and then issues the session's form tokens as a sign-in does; else "".
         ''' </summary>
         Public Shared Function VerifyAccessToken(ByVal Request As HttpRequest, ByVal Response As HttpResponse, ByVal Postoffice As String, ByVal Session As HttpSessionState) As String
             Dim sProvider As String = If(String.IsNullOrEmpty(Request.Item("Provider")), "Facebook", Request.Item("Provider"))
@@ -158,6 +158,8 @@ Namespace CylaTia.Clients.Web
                 Dim oRecord = IniSection(sFile, "Token")
                 If oRecord("Hash") = TokenHash(sToken) AndAlso (String.IsNullOrEmpty(Postoffice) OrElse Postoffice.Equals(oRecord("Postoffice"), StringComparison.OrdinalIgnoreCase)) Then
                     sResult = oRecord("Mailbox") & "@" & oRecord("Postoffice")
+                    Session("ME_VALIDATIONTOKEN") = Guid.NewGuid().ToString()
+                    Session("ME_SID") = Guid.NewGuid().ToString()
                 End If
             End If
             WriteStatusResponse(Response, If(sResult.Length > 0, RequestResult.Success, RequestResult.Failure), "TOKEN-VERIFY", "")

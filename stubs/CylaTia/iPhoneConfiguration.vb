@@ -11,18 +11,24 @@ Public Class iPhoneConfiguration
         End Get
     End Property
 
+    ''' <summary>
+    ''' The form; without a signed-in account it asks for the mailbox and its password.
+    ''' </summary>
     Public Shared Function GetWebForm(ByVal Skin As String, ByVal Title As String, ByVal Message As String) As String
+        Dim sSignIn As String = If(HttpContext.Current.Session(CylaTia.Clients.Web.Page.UserSessionKey) IsNot Nothing, "",
+            "<p><input type=""text"" name=""Username"" placeholder=""Mailbox"" /> <input type=""password"" name=""Password"" placeholder=""Password"" /></p>")
         Return "<!DOCTYPE html><html><head><meta charset=""utf-8"" /><title>iPhone configuration</title></head><body>" &
-               "<form method=""post""><p>Install the mail account of this sign-in on your iPhone or iPad.</p>" &
+               "<form method=""post""><p>Install the mail account of this sign-in on your iPhone or iPad.</p>" & sSignIn &
                "<input type=""hidden"" name=""Profile"" value=""Mail"" /><button type=""submit"">Install profile</button></form></body></html>"
     End Function
 
     ''' <summary>
-    ''' Answers the configuration profile of the session's signed-in account and ends the
-    ''' response; without a signed-in account it writes nothing.
+    ''' Answers the configuration profile of the session's signed-in account, else of the posted
+    ''' Username and Password, and ends the response; without a matching account it writes nothing.
     ''' </summary>
     Public Shared Sub HandleWebFormPostBack(ByVal Skin As String, ByVal Request As HttpRequest, ByVal Response As HttpResponse)
         Dim oUser As User = TryCast(HttpContext.Current.Session(CylaTia.Clients.Web.Page.UserSessionKey), User)
+        If oUser Is Nothing Then oUser = User.SignIn(Request.Form("Username"), Request.Form("Password"), Request.Url.Host)
         If oUser Is Nothing Then Return
         Dim sAddress As String = CylaTia.Administration.Mailbox.GetDefaultAddress(oUser.Postoffice, oUser.Mailbox)
         Dim sLogin As String = oUser.Mailbox & "@" & oUser.Postoffice
