@@ -364,9 +364,10 @@ Partial Public Class AppointmentDetails
         atcfg_arnPatternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Monthly
       Case "yearly"
         atcfg_arnPatternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Yearly
+      Case "onetime"
+        ' Only PR_BNP_IsRecurring is written, as False.
       Case Else
-        ' Only the five listed values write anything; "onetime", "other" or any unknown value
-        ' leaves the stored recurrence properties as they are.
+        ' "other" or any unknown value leaves the stored recurrence properties as they are.
         addRecurrence = False
     End Select
 
@@ -460,6 +461,8 @@ Partial Public Class AppointmentDetails
   End Sub
 
   Protected Overrides Sub PopulateFromPostBack()
+    LoadFormOptions()
+    LoadRecurrenceOptions()
     Description.Value = ParseRequestArgument("Description", SessionValidation.ArgumentShape.Nothing, "")
     Location.Value = ParseRequestArgument("Location", SessionValidation.ArgumentShape.Nothing, "")
     Dim itemDate As Date

@@ -45,6 +45,7 @@ Public Class AppointmentList
 
         StartDate.Label = GetText("[ME_TXT-StartDate]", True)
         DateRange.Label = GetText("[ME_TXT-DateRange]", True)
+        StartDate.Value = ParseRequestArgument("StartDate", SessionValidation.ArgumentShape.DateField, "")
 
         With DateRange.Options
             .Clear()
@@ -56,6 +57,7 @@ Public Class AppointmentList
             DateRange.AddOption(GetText("[ME_TXT-All]", True), "0", False)
 
         End With
+        DateRange.Value = ParseRequestArgument("DateRange", SessionValidation.ArgumentShape.Flag, "30")
 
     End Sub
 

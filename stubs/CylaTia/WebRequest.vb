@@ -219,18 +219,20 @@ Namespace CylaTia.Clients.Web
                 Dim oPattern As New Appointments.AppointmentItem.AppointmentItemProps With {.ID = Props.ItemID}
                 Appointments.AppointmentItems.GetAppointmentItemProps(oPattern, Item, 0, Nothing)
                 If oPattern.IsRecurring <> 0 Then
-                    Dim sRule As String = "RRULE:INTERVAL=" & Math.Max(1, oPattern.RecurrenceInterval)
+                    ' FREQ comes first, as RFC 5545 asks for the sake of older readers.
+                    Dim sRule As String = "RRULE:"
                     Select Case oPattern.RecurrenceType
                         Case Appointments.AppointmentItem.AppointmentRecurrenceType.Daily
-                            sRule &= ";FREQ=DAILY"
+                            sRule &= "FREQ=DAILY"
                         Case Appointments.AppointmentItem.AppointmentRecurrenceType.Weekly
                             Dim sDays As String() = {"SU", "MO", "TU", "WE", "TH", "FR", "SA"}
-                            sRule &= ";FREQ=WEEKLY;BYDAY=" & String.Join(",", Enumerable.Range(0, 7).Where(Function(d) (oPattern.RecurrenceDayOfWeekMask And (1 << d)) <> 0).Select(Function(d) sDays(d)))
+                            sRule &= "FREQ=WEEKLY;BYDAY=" & String.Join(",", Enumerable.Range(0, 7).Where(Function(d) (oPattern.RecurrenceDayOfWeekMask And (1 << d)) <> 0).Select(Function(d) sDays(d)))
                         Case Appointments.AppointmentItem.AppointmentRecurrenceType.Monthly
-                            sRule &= ";FREQ=MONTHLY;BYMONTHDAY=" & oPattern.RecurrenceDayOfMonth
+                            sRule &= "FREQ=MONTHLY;BYMONTHDAY=" & oPattern.RecurrenceDayOfMonth
                         Case Else
-                            sRule &= ";FREQ=YEARLY;BYMONTH=" & oPattern.RecurrenceMonthOfYear & ";BYMONTHDAY=" & oPattern.RecurrenceDayOfMonth
+                            sRule &= "FREQ=YEARLY;BYMONTH=" & oPattern.RecurrenceMonthOfYear & ";BYMONTHDAY=" & oPattern.RecurrenceDayOfMonth
                     End Select
+                    sRule &= ";INTERVAL=" & Math.Max(1, oPattern.RecurrenceInterval)
                     If oPattern.Occurrences > 0 Then sRule &= ";COUNT=" & oPattern.Occurrences
                     oText.AppendLine(sRule)
                 End If
@@ -243,7 +245,8 @@ Namespace CylaTia.Clients.Web
             End If
             oText.AppendLine("END:VEVENT")
             oText.Append("END:VCALENDAR")
-            Return oText.ToString
+            ' Lines end in CR LF on every platform.
+            Return oText.ToString.Replace(Environment.NewLine, vbCrLf)
         End Function
     End Class
 
