@@ -63,12 +63,14 @@ Public Class CalendarTests
     End Sub
 
     <Fact>
-    Public Sub WeeklyAppointmentAppearsOnceAWeek()
+    Public Sub WeeklyAppointmentAppearsOnceAWeekAtItsLocalTime()
         Using oBrowser As New Browser(_Site)
             oBrowser.SignIn()
-            Dim dDay As Date = Date.Today.AddDays(40)
-            Dim sId As String = Add(oBrowser, "Weekly review", dDay, "Recurrence", "weekly")
-            Assert.Equal(5, Regex.Matches(List(oBrowser, dDay.ToString("yyyy-MM-dd"), 30), "Id=" & sId).Count)
+            ' Berlin changes to summer time on 2030-03-31.
+            Dim dDay As New Date(2030, 3, 4)
+            Dim sId As String = Add(oBrowser, "Weekly review", dDay, "Recurrence", "weekly", "StartTime", "7:00 PM", "EndTime", "8:00 PM")
+            Dim oTimes = Regex.Matches(List(oBrowser, dDay.ToString("yyyy-MM-dd"), 30), "Id=" & sId & """>\s*<span class=""time"">([^<]*)<").Cast(Of Match).Select(Function(m) m.Groups(1).Value)
+            Assert.Equal(Enumerable.Repeat("7:00 PM", 5), oTimes)
         End Using
     End Sub
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
@@ -31,22 +32,27 @@ Public Class ComposeTests
     Public Sub SentMessageReachesTheRecipientAndSentItems()
         Using oAlice As New Browser(_Site), oBob As New Browser(_Site)
             oAlice.SignIn()
-            Submit(oAlice, "Compose.aspx", "Send", "ToRecipients", "Bob Jones <bob@example.com>, ", "Subject", "Budget meeting", "Body", "See you at ten.")
+            Submit(oAlice, "Compose.aspx", "Send", "ToRecipients", "Bob Jones <bob@example.com>, ", "Subject", "Budget meeting", "Body", "Schöne Grüße aus Köln – 20 €")
             Assert.Equal("/MessageList.aspx", oAlice.LastLocation)
             Assert.Contains("Budget meeting", oAlice.Get("MessageList.aspx?Folder=%5CSent%20Items"))
             oBob.SignIn("bob", "bob-pass")
-            Assert.Contains("Budget meeting", oBob.Get("MessageList.aspx?Folder=%5CInbox"))
+            Dim sId As String = Regex.Match(oBob.Get("MessageList.aspx?Folder=%5CInbox"), "Message=([^""]+)"">(?:(?!</a>).)*Budget meeting", RegexOptions.Singleline).Groups(1).Value
+            Assert.Contains("Schöne Grüße aus Köln – 20 €", WebUtility.HtmlDecode(oBob.Get("ReadMessage.aspx?Folder=%5CInbox&Message=" & sId)))
         End Using
     End Sub
 
     <Fact>
-    Public Sub SendsWithoutKnownRecipientsAreRefused()
+    Public Sub SendsWithoutKnownRecipientsAreRefusedButBccOnlySendsGoOut()
         Using oAlice As New Browser(_Site)
             oAlice.SignIn()
             Assert.Contains("Failed to resolve recipients: nobody@nowhere.example", Submit(oAlice, "Compose.aspx", "Send", "ToRecipients", "bob@example.com, nobody@nowhere.example", "Subject", "Refused one"))
             Assert.Contains("<div class=""feedback"">Failed to resolve recipients: </div>", Submit(oAlice, "Compose.aspx", "Send", "ToRecipients", "", "Subject", "Refused two"))
             Assert.DoesNotContain("Refused", FolderText("bob", "Inbox"))
             Assert.DoesNotContain("Refused", FolderText("alice", "Sent Items"))
+            Submit(oAlice, "Compose.aspx", "Send", "BccRecipients", "bob@example.com", "Subject", "Hidden copy")
+            Assert.Equal("/MessageList.aspx", oAlice.LastLocation)
+            Assert.Contains("Subject: Hidden copy", FolderText("bob", "Inbox"))
+            Assert.DoesNotContain("Bcc:", FolderText("bob", "Inbox"))
         End Using
     End Sub
 

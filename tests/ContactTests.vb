@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
@@ -98,6 +99,10 @@ Public Class ContactTests
             Assert.Contains("result=""Success""", sResult)
             Dim sImage As String = Regex.Match(oBrowser.Get("ContactDetails.aspx?Id=" & sId), "<img class=""photo"" src=""([^""]+)""").Groups(1).Value
             Assert.Equal(oPhoto, oBrowser.GetBytes(sImage.Replace("&amp;", "&")))
+            ' A form sent without a file leaves no photo.
+            oBrowser.PostFile("Servlet/Request.aspx?Cmd=SET-CONTACT&Options=PHOTO&ID=" & sId & "&Folder=/Contacts", "Photo", "none.png", {})
+            oBrowser.GetBytes(sImage.Replace("&amp;", "&"))
+            Assert.Equal(HttpStatusCode.NotFound, oBrowser.LastStatus)
         End Using
     End Sub
 

@@ -87,10 +87,12 @@ Public Class MailTests
         Deliver("alice", "Inbox", "D0001", "To be deleted", New Date(2026, 9, 1))
         Using oBrowser As New Browser(_Site)
             oBrowser.SignIn()
+            oBrowser.Get("ReadMessage.aspx?Folder=%5CInbox&Message=D0001")
             oBrowser.Get("ReadMessage.aspx?Op=Del&Folder=%5CInbox&Message=D0001")
             Assert.Equal("/MessageList.aspx", oBrowser.LastLocation)
             Assert.False(File.Exists(Path.Combine(_Site.MailFolder("alice", "Inbox"), "D0001")))
-            Assert.Contains("To be deleted", oBrowser.Get("MessageList.aspx?Folder=%5CDeleted%20Items"))
+            Assert.DoesNotContain("D0001", File.ReadAllText(Path.Combine(_Site.MailFolder("alice", "Inbox"), ".flags")))
+            Assert.Matches("<li class=""message read""><a href=""[^""]*Message=D0001"">", oBrowser.Get("MessageList.aspx?Folder=%5CDeleted%20Items"))
             Assert.Contains("Failed to delete message.", oBrowser.Get("ReadMessage.aspx?Op=Del&Folder=%5CInbox&Message=NOSUCHID"))
         End Using
     End Sub

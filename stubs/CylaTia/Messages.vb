@@ -359,16 +359,19 @@ Namespace CylaTia.Messages
         End Function
 
         ''' <summary>
-        ''' Moves the message to Deleted Items when asked to and it is not there already, else
-        ''' removes it. Returns 1 when done, 0 when there was no such message.
+        ''' Moves the message with its flags to Deleted Items when asked to and it is not there
+        ''' already, else removes it. Returns 1 when done, 0 when there was no such message.
         ''' </summary>
         Public Function DeleteMessage(ByVal UseDeletedItemsFolder As Boolean, ByVal Silent As Boolean) As Integer
             Dim sFile As String = MessageFile
             If sFile Is Nothing OrElse Not File.Exists(sFile) Then Return 0
+            Dim sFlags As String = GetFlags(Folder, MessageID)
+            IniRemove(FlagsFile(Folder), "Flags", MessageID)
             If UseDeletedItemsFolder AndAlso StoreFolderPath(RelativeFolderPath) <> "\Deleted Items" Then
                 Dim sTarget As String = FolderPath(Postoffice, UserName, "\Deleted Items")
                 Directory.CreateDirectory(sTarget)
                 File.Move(sFile, LocalPath(sTarget, MessageID))
+                If sFlags.Length > 0 Then IniWrite(FlagsFile(sTarget), "Flags", MessageID, sFlags)
             Else
                 File.Delete(sFile)
             End If
@@ -461,9 +464,15 @@ Namespace CylaTia.Messages
         End Sub
 
         ''' <summary>
+        ''' The placeholder that Compose writes into To when there are only Bcc recipients.
+        ''' </summary>
+        Private Const UndisclosedRecipients As String = "undisclosed-recipients"
+
+        ''' <summary>
         ''' Checks every address of To, Cc and Bcc against the mailboxes of the data folder. True
         ''' when there is at least one and all are known; ResolvedRecipients lists the known ones
-        ''' separated by semicolons, UnResolvedRecipients the others.
+        ''' separated by semicolons, UnResolvedRecipients the others. The undisclosed-recipients
+        ''' placeholder names nobody and is passed over.
         ''' </summary>
         Public Function ResolveRecipients(ByVal Expand As Boolean) As Boolean
             Dim oResolved As New List(Of String)
@@ -473,7 +482,7 @@ Namespace CylaTia.Messages
                 For Each oAddress As MailboxAddress In ParseAddresses(sList, oInvalid)
                     If FindAddress(oAddress.Address, Nothing, Nothing) Then oResolved.Add(oAddress.Address) Else oUnresolved.Add(oAddress.Address)
                 Next
-                oUnresolved.AddRange(oInvalid)
+                oUnresolved.AddRange(oInvalid.Where(Function(s) Not s.Equals(UndisclosedRecipients, StringComparison.OrdinalIgnoreCase)))
             Next
             ResolvedRecipients = String.Join(";", oResolved)
             UnResolvedRecipients = String.Join(", ", oUnresolved)
@@ -496,7 +505,10 @@ Namespace CylaTia.Messages
                 FindAddress(sAddress, sPostoffice, sMailbox)
                 If oDelivered.Contains(sPostoffice & "/" & sMailbox) Then Continue For
                 oDelivered.Add(sPostoffice & "/" & sMailbox)
-                Dim oCopy As MimeMessage = MimeMessage.Load(New MemoryStream(Encoding.UTF8.GetBytes(oMessage.ToString)))
+                Dim oBytes As New MemoryStream
+                oMessage.WriteTo(oBytes)
+                oBytes.Position = 0
+                Dim oCopy As MimeMessage = MimeMessage.Load(oBytes)
                 oCopy.Bcc.Clear()
                 StoreMessage(sPostoffice, sMailbox, "\Inbox", oCopy)
             Next

@@ -236,6 +236,13 @@ Namespace CylaTia
             End SyncLock
         End Sub
 
+        Friend Sub IniRemove(ByVal FileName As String, ByVal Section As String, ByVal Name As String)
+            SyncLock FileLock
+                Dim oSections = IniLoad(FileName)
+                If oSections.ContainsKey(Section) AndAlso oSections(Section).Remove(Name) Then IniSave(FileName, oSections)
+            End SyncLock
+        End Sub
+
         Friend Function RegistryValue(ByVal Key As String, ByVal Name As String) As String
             Return IniRead(RegistryFile, Key, Name)
         End Function

@@ -94,7 +94,8 @@ Namespace CylaTia.Clients.Web
         End Sub
 
         ''' <summary>
-        ''' Answers the photo of a contact for Options=PHOTO with its bytes, else a Failure status.
+        ''' Answers the photo of a contact for Options=PHOTO with its bytes, else (no photo, or one of
+        ''' no bytes) a Failure status.
         ''' </summary>
         Public Sub GetContact(ByVal Command As String, ByVal Postoffice As String, ByVal Mailbox As String, ByVal Id As String, ByVal Folder As String, ByVal Uri As String, ByVal Session As HttpSessionState)
             Dim oResponse As HttpResponse = _Context.Response
@@ -102,8 +103,8 @@ Namespace CylaTia.Clients.Web
                 Dim oContact As New StoreItem With {.Postoffice = Postoffice, .Mailbox = Mailbox, .Folder = If(String.IsNullOrEmpty(Folder), "\Contacts", Folder), .MessageClass = 1}
                 If oContact.OpenFolder(1) <> 0 AndAlso oContact.SelectItem(Id) = 1 Then
                     Dim sPhoto As String = CStr(oContact.GetProperty(Id, "PR_ATTACHMENT_CONTACTPHOTO"))
-                    If Not String.IsNullOrEmpty(sPhoto) Then
-                        Dim oBytes As Byte() = Convert.FromBase64String(sPhoto)
+                    Dim oBytes As Byte() = Convert.FromBase64String(If(sPhoto, ""))
+                    If oBytes.Length > 0 Then
                         oResponse.ContentType = ImageType(oBytes)
                         oResponse.BinaryWrite(oBytes)
                         Return
