@@ -330,20 +330,17 @@ Namespace CylaTia.Appointments
         ''' </summary>
         Public Function GetAppointmentOccurrencesForRange(ByVal Postoffice As String, ByVal Mailbox As String, ByVal RangeStart As Date, ByVal RangeEnd As Date, ByVal Options As Integer, ByVal Folder As String) As List(Of AppointmentItem.AppointmentItemProps)
             Dim oOccurrences As New List(Of AppointmentItem.AppointmentItemProps)
-            Dim oZone As TimeZoneInfo = TimeZoneInfo.Utc
-            Try
-                oZone = TimeZoneInfo.FindSystemTimeZoneById(MailboxValue(Postoffice, Mailbox, "Mailbox", "TimeZone"))
-            Catch ex As Exception
-            End Try
+            Dim oZone As Administration.TimeZoneItem = Administration.modTimeZone.GetTimeZonebyID(MailboxValue(Postoffice, Mailbox, "Mailbox", "TimeZone"))
             For Each oItem In ReadItems(Postoffice, Mailbox, Folder)
                 Dim oProps As New AppointmentItem.AppointmentItemProps With {.ID = oItem.Key}
                 AppointmentItems.FillProps(oProps, oItem.Value, 0)
                 Dim oDuration As TimeSpan = oProps.AppointmentEndDate - oProps.AppointmentStartDate
                 Dim dLocalStart As Date = oProps.AppointmentStartDate
-                If Not oProps.AllDayEvent Then dLocalStart = dLocalStart + oZone.GetUtcOffset(Date.SpecifyKind(dLocalStart, DateTimeKind.Utc))
+                Dim bLocalTime As Boolean = oZone IsNot Nothing AndAlso Not oProps.AllDayEvent
+                If bLocalTime Then dLocalStart += oZone.GetUtcOffset(dLocalStart, DateTimeKind.Utc)
                 For Each iDays As Integer In OccurrenceDays(oProps, RangeEnd)
                     Dim dStart As Date = dLocalStart.AddDays(iDays)
-                    If Not oProps.AllDayEvent Then dStart = dStart - oZone.GetUtcOffset(Date.SpecifyKind(dStart, DateTimeKind.Unspecified))
+                    If bLocalTime Then dStart -= oZone.GetUtcOffset(dStart, DateTimeKind.Unspecified)
                     If dStart >= RangeEnd Then Exit For
                     If dStart + oDuration > RangeStart OrElse (dStart >= RangeStart AndAlso oDuration.Ticks = 0) Then
                         Dim oOccurrence = oProps.Copy()
