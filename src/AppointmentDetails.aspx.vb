@@ -339,10 +339,10 @@ Partial Public Class AppointmentDetails
     Dim atcfg_arnDayMask As Integer = 0
     Dim atcfg_arnDayOfMonth As Integer = 0
     Dim atcfg_arnMonth As Integer = 0
-    ' The setter added UserUtcOffset to the start, so subtracting it here gives the entered local
-    ' time again. With UserUtcOffset = 60 and 09:00 entered, the stored start is 10:00 and the
-    ' pattern start is 09:00.
-    Dim atcfg_adatPatternStart As Date = AppointmentStartTime.AddMinutes(-UserUtcOffset)
+    ' The setter added UserUtcOffset to the start of a timed appointment, so subtracting it here
+    ' gives the entered local time again. With UserUtcOffset = 60 and 09:00 entered, the stored
+    ' start is 10:00 and the pattern start is 09:00. All-day starts are stored unshifted.
+    Dim atcfg_adatPatternStart As Date = If(AppointmentAllDay, AppointmentStartTime, AppointmentStartTime.AddMinutes(-UserUtcOffset))
     Dim atcfg_adatPatternEnd As Date = Date.MaxValue
     Dim atcfg_arnOccurrences As Integer = 0
 
@@ -545,8 +545,9 @@ Partial Public Class AppointmentDetails
     'updating recurrence must come last, once all appointment info is stored
     UpdateRecurrenceFromForm(ParseRequestArgument("Recurrence", SessionValidation.ArgumentShape.Nothing, ""))
 
-    Dim reminderSet = AppointmentReminderStatus >= 0
-    Dim reminderMinutes = AppointmentReminderStatus
+    ' The posted values, as the getters read the defaults while Op=Add keeps CreationMode on.
+    Dim reminderMinutes = CInt(ParseRequestArgument("Reminder", SessionValidation.ArgumentShape.Nothing, ""))
+    Dim reminderSet = reminderMinutes >= 0
 
     Dim props As New WebRequest.VCalendarProps
     props.sEncodedLocation = ""
@@ -561,8 +562,8 @@ Partial Public Class AppointmentDetails
     props.TimeZone = UserTimeZoneName
     props.TZInfo = CylaTia.Administration.modTimeZone.GetTimeZonebyID(UserTimeZoneName)
     props.OrganizerEMail = DefaultSender
-    props.Description = AppointmentNotes
-    props.Location = AppointmentLocation
+    props.Description = ParseRequestArgument("Notes", SessionValidation.ArgumentShape.Nothing, "").Trim()
+    props.Location = ParseRequestArgument("Location", SessionValidation.ArgumentShape.Nothing, "")
     props.Summary = AppointmentDisplayName
     props.GetUnicode = False
     props.ReminderSet = IIf(reminderSet, "1", "0")

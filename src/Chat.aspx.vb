@@ -208,9 +208,10 @@ Partial Public Class Chat
             mXMPPRawJID = ParseRequestArgument("email", SessionValidation.ArgumentShape.Any, "")
             If (String.IsNullOrEmpty(mXMPPRawJID)) Then
                 Me.Response.Write("You must specify a email parameter in the URL")
+                Me.Response.End()
             End If
             mXMPPJID = mXMPPRawJID & "/" & sConfId.ToLower()
-            mPassword = "YOUR_CONFERENCE_PASSWORD"
+            mPassword = Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\WebMail\Options", "Conference Password", "", "")
         End If
         mXMPPBOSHURL = Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\WebMail\Options", "BOSH URL", "", "")
         If String.IsNullOrEmpty(mXMPPBOSHURL) Then

@@ -132,7 +132,7 @@ Public Class Compose
                     ' and ReplyAll modes.
                     Dim sId As String = ParseRequestArgument("Message", SessionValidation.ArgumentShape.AlphaNumeric, "")
 
-                    SendMessage(sId, "Drafts")
+                    SendMessage(sId, "\Drafts")
                 End If
             End If
         Else

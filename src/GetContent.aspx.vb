@@ -6,7 +6,7 @@ Public Class GetContent
 
     Public ReadOnly Property RelativeFolderPath As String
         Get
-            Return ParseRequestArgument("FLD", SessionValidation.ArgumentShape.None, "")
+            Return ParseRequestArgument("FLD", SessionValidation.ArgumentShape.FolderPath, "")
         End Get
     End Property
 

@@ -64,8 +64,9 @@ Public MustInherit Class ItemDetailsPage
 
     Private Sub Save()
         ' A new item gets its UID before any property is written, so ME_ITEM_ID below matches the
-        ' item's key.
-        If Me.CreationMode Then
+        ' item's key. CreationMode is read first, as setting ItemId turns it off without Op=Add.
+        Dim bCreationMode As Boolean = Me.CreationMode
+        If bCreationMode Then
             Me.ItemId = Me.Item.GenerateUID
             Me.Item.CreateItem(Me.ItemId)
         End If
@@ -81,7 +82,7 @@ Public MustInherit Class ItemDetailsPage
         'Send notification
         Dim success As Integer
         Dim oNotifier As Connections.Notify
-        Dim sAction As String = IIf(Me.CreationMode, "ADD", "MOD")
+        Dim sAction As String = IIf(bCreationMode, "ADD", "MOD")
         oNotifier = New Connections.Notify
         Dim sRes As String = oNotifier.BuildGenericResponseHeader(sAction, "MSG", Me.AuthenticatedUser.Postoffice, _
                                                           Me.AuthenticatedUser.Mailbox, Me.FolderName, _
@@ -98,6 +99,7 @@ Public MustInherit Class ItemDetailsPage
 
         Me.Item.DeleteItem(Me.ItemId)
         Me.Item.Save(1)
+        Me.Item.CloseFolder()
 
         'Send notification
         Dim success As Integer

@@ -81,10 +81,11 @@ Partial Public Class Request
                                             Try
                                                 result2 = Contact.SelectItem(Option1)
                                             Catch ex As Exception
-                                                ' If SelectItem throws, result2 keeps the OpenFolder
-                                                ' value and Option1 becomes "0". The check below
-                                                ' then decides whether to go on.
+                                                ' If SelectItem throws, Option1 becomes "0" and no
+                                                ' photo is written: the reply is Failure.
                                                 Option1 = CStr(0)
+                                                result2 = 0
+                                                Result = WebRequest.RequestResult.Failure
                                             End Try
                                             If result2 = 1 Then
                                                 ' The photo comes either as an uploaded file or as

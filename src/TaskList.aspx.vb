@@ -59,7 +59,7 @@ Public Class TasksDataSource
                 ' PercentComplete is stored as 0 to 100 and turned into a fraction here, so 40
                 ' becomes 0.4.
                 DetailSet.Progress = CDbl(Data("PercentComplete")) / 100
-                DetailSet.DueDate = CDate(Data("DueDate"))
+                If Not IsDBNull(Data("DueDate")) Then DetailSet.DueDate = CDate(Data("DueDate"))
                 Tasks.Add(DetailSet)
             Next
         End If

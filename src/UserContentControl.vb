@@ -23,7 +23,7 @@ Public MustInherit Class UserContentControl
     End Property
 
     Protected Sub PageLoadHandler(sender As Object, e As EventArgs) Handles Me.Load
-        ' Content must be set before Load, because adding Nothing throws.
-        Me.ContentPlaceholder.Controls.Add(_Content)
+        ' Without nested markup Content stays Nothing, and the placeholder stays empty.
+        If _Content IsNot Nothing Then Me.ContentPlaceholder.Controls.Add(_Content)
     End Sub
 End Class

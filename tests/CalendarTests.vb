@@ -59,6 +59,10 @@ Public Class CalendarTests
                          {Browser.FieldValue(sPage, "Description"), Browser.FieldValue(sPage, "Location"), Browser.FieldValue(sPage, "StartTime"),
                           Browser.FieldValue(sPage, "EndTime"), Selected(sPage, "BusyStatus"), Selected(sPage, "Sensitivity"), Selected(sPage, "Reminder")})
             Assert.Contains("Bring the card</textarea>", sPage)
+            ' The new appointment's vCalendar carries its location, notes and reminder.
+            Dim sItem As String = File.ReadAllText(Path.Combine(_Site.MailFolder("alice", "Calendar"), sId))
+            Assert.Contains("LOCATION:Main St\r\nDESCRIPTION:Bring the card\r\n", sItem)
+            Assert.Contains("TRIGGER:-PT15M", sItem)
         End Using
     End Sub
 
@@ -142,6 +146,16 @@ Public Class CalendarTests
             Dim sPage As String = oBrowser.Get("AppointmentDetails.aspx?Id=" & Add(oBrowser, "Holiday", dDay, "AllDay", "on"))
             Assert.Equal({dDay.ToString("yyyy-MM-dd"), "12:00 AM", dDay.AddDays(1).ToString("yyyy-MM-dd"), "12:00 AM"},
                          {Browser.FieldValue(sPage, "StartDate"), Browser.FieldValue(sPage, "StartTime"), Browser.FieldValue(sPage, "EndDate"), Browser.FieldValue(sPage, "EndTime")})
+
+            ' West of UTC a weekly all-day appointment keeps its weekday.
+            Dim sTokens As String() = Browser.Tokens(oBrowser.Get("Options.aspx"))
+            Try
+                oBrowser.Post("Options.aspx", sTokens.Concat({"DisplayName", "Alice Smith", "Timezone", "America/New_York", "dlCulture", "", "SenderAddress", ""}).ToArray)
+                Dim sId As String = Add(oBrowser, "Weekly holiday", dDay, "AllDay", "on", "Recurrence", "weekly")
+                Assert.Equal("weekly", Selected(oBrowser.Get("AppointmentDetails.aspx?Id=" & sId), "Recurrence"))
+            Finally
+                oBrowser.Post("Options.aspx", sTokens.Concat({"DisplayName", "Alice Smith", "Timezone", "Europe/Berlin", "dlCulture", "", "SenderAddress", ""}).ToArray)
+            End Try
         End Using
     End Sub
 

@@ -66,6 +66,8 @@ Public Class OtherTests
             Dim sRecord As String = Path.Combine(_Site.DataFolder, "Config", "Auth", "Chat", "Sessions", sToken & ".xml")
             Assert.True(sToken.Length > 0 AndAlso File.Exists(sRecord))
             Assert.Contains("mailbox=""alice"" postoffice=""Example""", File.ReadAllText(sRecord))
+            ' A conference gets the password of the settings, none in the seed.
+            Assert.Contains("jsxc.start('guest@example.com/{conf:room1}', '');", oBrowser.Get("Chat.aspx?ConfId=room1&email=guest@example.com"))
         End Using
     End Sub
 

@@ -71,6 +71,9 @@ Public Class TaskNoteTests
             Dim sText As String = "Note " & Guid.NewGuid.ToString("N")
             Dim sRow As String = Row(SaveNote(oBrowser, "NoteDetails.aspx?Op=Add", sText), sText)
             Assert.Contains("<span class=""subject"">" & sText & "</span>", sRow)
+            ' A form opened without Op=Add adds too, and the other clients are told of an addition.
+            Dim sId As String = RowId(Row(SaveNote(oBrowser, "NoteDetails.aspx", sText & " plain"), sText & " plain"))
+            Assert.Equal("ADD", File.ReadAllLines(_Site.MailFolder("alice", ".notifications")).Last(Function(l) l.EndsWith(sId)).Split(ControlChars.Tab)(0))
         End Using
     End Sub
 
