@@ -14,18 +14,18 @@ Public Class AppointmentList
 
     Public Function GroupByDate(ByVal CurrentStartDateDisplay As String) As String
 
-        Dim GroupDateHTML As String = [String].Empty
+        Dim GroupDateHTML As String = String.Empty
 
         If DateHasChanged(CurrentStartDateDisplay) Then
-            GroupDateHTML = [String].Format("<li data-role=""list-divider"">{0}</li>", CurrentStartDateDisplay)
+            GroupDateHTML = String.Format("<li data-role=""list-divider"">{0}</li>", CurrentStartDateDisplay)
         End If
 
         Return GroupDateHTML
     End Function
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If [String].IsNullOrEmpty(AuthenticatedUser.Mailbox) Then
-            Response.[End]()
+        If String.IsNullOrEmpty(AuthenticatedUser.Mailbox) Then
+            Response.End()
         End If
 
         Dim cultureCode = ""
@@ -36,7 +36,7 @@ Public Class AppointmentList
             cultureCode = mbx.GetCulture()
         End Using
 
-        If [String].IsNullOrEmpty(cultureCode) Then
+        If String.IsNullOrEmpty(cultureCode) Then
             cultureCode = Administration.Localization.GetCultureCodeFromLangId(Session("lang"))
         End If
 

@@ -5,11 +5,11 @@ Public Class AppointmentsDataSource
     Public Function GetAppointments(ByVal AuthenticatedUser As CylaTia.Clients.Web.User, ByVal UserUtcOffset As Integer, ByVal StartDate As DateTime, ByVal NumDays As Integer) As ICollection
 
         Dim items As New List(Of AppointmentData)
-        Dim startDateTime As DateTime = If([DateTime].Compare(StartDate, [DateTime].MinValue) <> 0, StartDate, [DateTime].Now)
+        Dim startDateTime As DateTime = If(DateTime.Compare(StartDate, DateTime.MinValue) <> 0, StartDate, DateTime.Now)
         Dim endDateTime As DateTime
 
         If NumDays = 0 Then
-            endDateTime = [DateTime].MaxValue
+            endDateTime = DateTime.MaxValue
         Else
             endDateTime = startDateTime.Add(TimeSpan.FromDays(NumDays))
         End If

@@ -13,7 +13,7 @@ Public Class CheckBox
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property [Checked] As Boolean
+    Public Property Checked As Boolean
         Get
 
             ' Used by the grid

@@ -2,7 +2,7 @@
 ''' Page wrapper; ContentPlaceholder exposes the placeholder that holds page content.
 ''' </summary>
 Public Class Document
-    Inherits [UserContentControl]
+    Inherits UserContentControl
 
     ' Contains the unadorned page title, used as the base for each document type
     Private _Title As String

@@ -25,7 +25,7 @@ Public Class NextPreviousPagerField
 
             ' This is an exact type match, so HyperLink subclasses are dropped from the rebuilt
             ' pager.
-            If control.[GetType]() = GetType(HyperLink) Then
+            If control.GetType() = GetType(HyperLink) Then
 
                 Dim oLink As HyperLink = DirectCast(control, HyperLink)
                 oLink.Attributes.Add("data-role", "button")
