@@ -13,7 +13,6 @@ Partial Public Class AppointmentDetails
 
     StartDate.Label = GetText("[ME_TXT-StartDate]", True)
     StartTime.Label = GetText("[ME_TXT-StartTime]", True)
-    StartTime.Label = GetText("[ME_TXT-StartTime]", True)
     EndDate.Label = GetText("[ME_TXT-EndBy]", True)
     EndTime.Label = GetText("[ME_TXT-FinishTime]", True)
     Recurrence.Label = GetText("[ME_TXT-Recurrence]", True)
@@ -69,7 +68,6 @@ Partial Public Class AppointmentDetails
     Get
       Dim sLocation As String = String.Empty
       If CreationMode = False AndAlso Item IsNot Nothing Then
-        Dim Emails As New CylaTia.Messages.MailMessages
         sLocation = CylaTia.Messages.MailMessages.WebPrep_Subject(Item.GetProperty(ItemId, "PR_LOCATION"))
       End If
 
@@ -92,7 +90,7 @@ Partial Public Class AppointmentDetails
         If (CreationMode) Then
           _AppointmentStartTime = DateTime.UtcNow.AddMinutes(-UserUtcOffset)
           _AppointmentStartTime = _AppointmentStartTime.AddHours(1)
-          ' Steps 90 to 93 round up to the start of the next hour: local 14:37:12.500 becomes
+          ' These steps round up to the start of the next hour: local 14:37:12.500 becomes
           ' 15:37:12.500, then 15:00:00.000.
           _AppointmentStartTime = _AppointmentStartTime.AddMinutes(-_AppointmentStartTime.Minute)
           _AppointmentStartTime = _AppointmentStartTime.AddSeconds(-_AppointmentStartTime.Second)
@@ -163,7 +161,6 @@ Partial Public Class AppointmentDetails
       Dim sAppointmentNotes As String = String.Empty
 
       If CreationMode = False AndAlso Item IsNot Nothing Then
-        Dim Emails As New CylaTia.Messages.MailMessages
         sAppointmentNotes = CylaTia.Messages.MailMessages.WebPrep_Subject(Item.GetProperty(ItemId, "PR_BODY"))
       End If
 
@@ -180,11 +177,11 @@ Partial Public Class AppointmentDetails
   Public Property AppointmentBusyStatus As Integer
     Get
       ' 2 matches the "Busy" option, the one selected by default in LoadFormOptions.
-      Dim ast = 2
+      Dim busyStatusValue = 2
       If CreationMode = False AndAlso Item IsNot Nothing Then
-        ast = CInt(Item.GetProperty(ItemId, "PR_BNP_BusyStatus"))
+        busyStatusValue = CInt(Item.GetProperty(ItemId, "PR_BNP_BusyStatus"))
       End If
-      Return ast
+      Return busyStatusValue
     End Get
     Set(ByVal value As Integer)
       If Item IsNot Nothing Then
@@ -196,11 +193,11 @@ Partial Public Class AppointmentDetails
   Public Property AppointmentSensitivity As Integer
     Get
       ' 0 matches the "Normal" sensitivity option.
-      Dim ast = 0
+      Dim sensitivityValue = 0
       If CreationMode = False AndAlso Item IsNot Nothing Then
-        ast = CInt(Item.GetProperty(ItemId, "PR_SENSITIVITY"))
+        sensitivityValue = CInt(Item.GetProperty(ItemId, "PR_SENSITIVITY"))
       End If
-      Return ast
+      Return sensitivityValue
     End Get
     Set(ByVal value As Integer)
       If Item IsNot Nothing Then
@@ -211,21 +208,21 @@ Partial Public Class AppointmentDetails
 
   Public Property AppointmentReminderStatus As Integer
     Get
-      Dim aras = -1
+      Dim reminderMinutes = -1
       If CreationMode = False AndAlso Item IsNot Nothing Then
-        Dim aars As Boolean = Item.GetProperty(ItemId, "PR_BNP_ReminderSet")
-        If aars Then
-          aras = CInt(Item.GetProperty(ItemId, "PR_BNP_ReminderMinutesBeforeStart"))
+        Dim reminderSet As Boolean = Item.GetProperty(ItemId, "PR_BNP_ReminderSet")
+        If reminderSet Then
+          reminderMinutes = CInt(Item.GetProperty(ItemId, "PR_BNP_ReminderMinutesBeforeStart"))
         End If
       End If
-      Return aras
+      Return reminderMinutes
     End Get
     Set(ByVal value As Integer)
       If Item IsNot Nothing Then
         ' A negative value clears the reminder flag and leaves the stored minutes untouched.
-        Dim aars = value >= 0
-        Item.SetProperty(ItemId, "PR_BNP_ReminderSet", aars, -1)
-        If aars Then
+        Dim reminderSet = value >= 0
+        Item.SetProperty(ItemId, "PR_BNP_ReminderSet", reminderSet, -1)
+        If reminderSet Then
           Item.SetProperty(ItemId, "PR_BNP_ReminderMinutesBeforeStart", value, -1)
         End If
       End If
@@ -330,40 +327,40 @@ Partial Public Class AppointmentDetails
     Dim addRecurrence As Boolean = True
     Dim isRecurring As Boolean = Not (RecurValue = "onetime")
 
-    Dim atcfg_arnNoEndDate As Boolean = True
+    Dim noEndDate As Boolean = True
 
-    Dim atcfg_arnPatternType As Integer = 0
+    Dim patternType As Integer = 0
 
-    Dim atcfg_arnInstance As Integer = 0
-    Dim atcfg_arnInterval As Integer = 1
-    Dim atcfg_arnDayMask As Integer = 0
-    Dim atcfg_arnDayOfMonth As Integer = 0
-    Dim atcfg_arnMonth As Integer = 0
+    Dim recurrenceInstance As Integer = 0
+    Dim recurrenceInterval As Integer = 1
+    Dim dayMask As Integer = 0
+    Dim dayOfMonth As Integer = 0
+    Dim monthOfYear As Integer = 0
     ' The setter added UserUtcOffset to the start of a timed appointment, so subtracting it here
     ' gives the entered local time again. With UserUtcOffset = 60 and 09:00 entered, the stored
     ' start is 10:00 and the pattern start is 09:00. All-day starts are stored unshifted.
-    Dim atcfg_adatPatternStart As Date = If(AppointmentAllDay, AppointmentStartTime, AppointmentStartTime.AddMinutes(-UserUtcOffset))
-    Dim atcfg_adatPatternEnd As Date = Date.MaxValue
-    Dim atcfg_arnOccurrences As Integer = 0
+    Dim patternStart As Date = If(AppointmentAllDay, AppointmentStartTime, AppointmentStartTime.AddMinutes(-UserUtcOffset))
+    Dim patternEnd As Date = Date.MaxValue
+    Dim occurrences As Integer = 0
 
     ' Bit n stands for DayOfWeek n with Sunday = 0, so a Wednesday start (3) gives 2 ^ 3 = 8.
-    atcfg_arnDayMask = 2 ^ CInt(atcfg_adatPatternStart.DayOfWeek)
+    dayMask = 2 ^ CInt(patternStart.DayOfWeek)
 
-    atcfg_arnDayOfMonth = atcfg_adatPatternStart.Day
-    atcfg_arnMonth = atcfg_adatPatternStart.Month
+    dayOfMonth = patternStart.Day
+    monthOfYear = patternStart.Month
 
     Select Case RecurValue
       Case "daily"
-        atcfg_arnPatternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Daily
+        patternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Daily
       Case "weekdays"
-        atcfg_arnPatternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Weekly
-        atcfg_arnDayMask = WeekdaysMask
+        patternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Weekly
+        dayMask = WeekdaysMask
       Case "weekly"
-        atcfg_arnPatternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Weekly
+        patternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Weekly
       Case "monthly"
-        atcfg_arnPatternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Monthly
+        patternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Monthly
       Case "yearly"
-        atcfg_arnPatternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Yearly
+        patternType = CylaTia.Appointments.AppointmentItem.AppointmentRecurrenceType.Yearly
       Case "onetime"
         ' Only PR_BNP_IsRecurring is written, as False.
       Case Else
@@ -374,16 +371,16 @@ Partial Public Class AppointmentDetails
     If addRecurrence Then
       Item.SetProperty(ItemId, "PR_BNP_IsRecurring", isRecurring, -1)
       If isRecurring Then
-        Item.SetProperty(ItemId, "PR_BNP_RecurrenceType", atcfg_arnPatternType, -1)
-        Item.SetProperty(ItemId, "PR_BNP_RecurrenceInstance", atcfg_arnInstance, -1)
-        Item.SetProperty(ItemId, "PR_BNP_RecurrenceInterval", atcfg_arnInterval, -1)
-        Item.SetProperty(ItemId, "PR_BNP_NoEndDate", atcfg_arnNoEndDate, -1)
-        Item.SetProperty(ItemId, "PR_BNP_PatternStartDate", atcfg_adatPatternStart, -1)
-        Item.SetProperty(ItemId, "PR_BNP_PatternEndDate", atcfg_adatPatternEnd, -1)
-        Item.SetProperty(ItemId, "PR_BNP_Occurrences", atcfg_arnOccurrences, -1)
-        Item.SetProperty(ItemId, "PR_BNP_RecurrenceDayOfWeekMask", atcfg_arnDayMask, -1)
-        Item.SetProperty(ItemId, "PR_BNP_RecurrenceDayOfMonth", atcfg_arnDayOfMonth, -1)
-        Item.SetProperty(ItemId, "PR_BNP_RecurrenceMonthOfYear", atcfg_arnMonth, -1)
+        Item.SetProperty(ItemId, "PR_BNP_RecurrenceType", patternType, -1)
+        Item.SetProperty(ItemId, "PR_BNP_RecurrenceInstance", recurrenceInstance, -1)
+        Item.SetProperty(ItemId, "PR_BNP_RecurrenceInterval", recurrenceInterval, -1)
+        Item.SetProperty(ItemId, "PR_BNP_NoEndDate", noEndDate, -1)
+        Item.SetProperty(ItemId, "PR_BNP_PatternStartDate", patternStart, -1)
+        Item.SetProperty(ItemId, "PR_BNP_PatternEndDate", patternEnd, -1)
+        Item.SetProperty(ItemId, "PR_BNP_Occurrences", occurrences, -1)
+        Item.SetProperty(ItemId, "PR_BNP_RecurrenceDayOfWeekMask", dayMask, -1)
+        Item.SetProperty(ItemId, "PR_BNP_RecurrenceDayOfMonth", dayOfMonth, -1)
+        Item.SetProperty(ItemId, "PR_BNP_RecurrenceMonthOfYear", monthOfYear, -1)
       End If
     End If
 
