@@ -5,7 +5,7 @@
 <%= WriteCSSIncludes() %>
 <script src="<%= LibRoot + "/" + JSXCLIB %>"></script>
 <script>
-<%= JSSXBeginOptions() %>
+<%= JSXCBeginOptions() %>
 </script>
 </head>
 <body></body>

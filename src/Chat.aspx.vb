@@ -17,7 +17,7 @@ Partial Public Class Chat
     Public mPassword As String = ""
     Public mTokenValidationTime As String = ""
 
-    Private arrParams As New Dictionary(Of String, String)
+    Private settingParameters As New Dictionary(Of String, String)
 
     Public Function GetResourceId() As String
 
@@ -140,28 +140,28 @@ Partial Public Class Chat
         WriteCSSIncludes = WriteCSSIncludes & WriteCSSEntry(LibRoot & "/lib/dep/themes/smoothness/jquery-ui.min.css")
     End Function
     Public Function AllowInternalInvitations() As Boolean
-        AllowInternalInvitations = Not (Administration.Settings.GetControl("sysChatAllowInvites", Nothing).GetSettingValue(arrParams) = "0")
+        AllowInternalInvitations = Not (Administration.Settings.GetControl("sysChatAllowInvites", Nothing).GetSettingValue(settingParameters) = "0")
     End Function
     Public Function AllowExternalInvitations() As Boolean
-        AllowExternalInvitations = Not (Administration.Settings.GetControl("sysChatAllowGuests", Nothing).GetSettingValue(arrParams) = "0")
+        AllowExternalInvitations = Not (Administration.Settings.GetControl("sysChatAllowGuests", Nothing).GetSettingValue(settingParameters) = "0")
     End Function
     Public Function GetRosterSource() As String
         Try
-            GetRosterSource = Administration.Settings.GetControl("poRosterSource", Nothing).GetSettingValue(arrParams)
+            GetRosterSource = Administration.Settings.GetControl("poRosterSource", Nothing).GetSettingValue(settingParameters)
         Catch ex As Exception
             GetRosterSource = ""
         End Try
     End Function
-    Public Function AllowlInvitations() As Boolean
-        AllowlInvitations = (AllowInternalInvitations() And GetRosterSource() = "2") Or AllowExternalInvitations()
+    Public Function AllowInvitations() As Boolean
+        AllowInvitations = (AllowInternalInvitations() And GetRosterSource() = "2") Or AllowExternalInvitations()
     End Function
 
     Public Sub PreBindLoggedInUser()
         Try
             mMailbox = Me.AuthenticatedUser.Mailbox
             mPostoffice = Me.AuthenticatedUser.Postoffice
-            arrParams.Add("Postoffice", mPostoffice)
-            arrParams.Add("Mailbox", mMailbox)
+            settingParameters.Add("Postoffice", mPostoffice)
+            settingParameters.Add("Mailbox", mMailbox)
         Catch ex As Exception
             Me.Response.Write("Not Authorized")
             Me.Response.End()
@@ -204,7 +204,6 @@ Partial Public Class Chat
             PreBindLoggedInUser()
         Else
             Dim sConfId As String = "{conf:" & ConferenceId & "}"
-            Dim sEmailAddress As String = ParseRequestArgument("email", SessionValidation.ArgumentShape.Any, "")
             mXMPPRawJID = ParseRequestArgument("email", SessionValidation.ArgumentShape.Any, "")
             If (String.IsNullOrEmpty(mXMPPRawJID)) Then
                 Me.Response.Write("You must specify a email parameter in the URL")
@@ -244,31 +243,31 @@ Partial Public Class Chat
         End Try
     End Sub
 
-    Public Function JSSXBeginOptions() As String
+    Public Function JSXCBeginOptions() As String
 
-        JSSXBeginOptions = ""
+        JSXCBeginOptions = ""
 
-        JSSXBeginOptions = "   jsxc.init({" + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "       root: '" + System.Web.HttpUtility.JavaScriptStringEncode(LibRoot) + "'," + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "       xmpp: {" + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "           url: '" + System.Web.HttpUtility.JavaScriptStringEncode(mXMPPBOSHURL) + "'," + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "           jid: '" & System.Web.HttpUtility.JavaScriptStringEncode(mXMPPJID) & "'," & vbCrLf
+        JSXCBeginOptions = "   jsxc.init({" + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "       root: '" + System.Web.HttpUtility.JavaScriptStringEncode(LibRoot) + "'," + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "       xmpp: {" + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "           url: '" + System.Web.HttpUtility.JavaScriptStringEncode(mXMPPBOSHURL) + "'," + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "           jid: '" & System.Web.HttpUtility.JavaScriptStringEncode(mXMPPJID) & "'," & vbCrLf
 
         If Not (bConference) Then
-            JSSXBeginOptions = JSSXBeginOptions + "           sid: '" & System.Web.HttpUtility.JavaScriptStringEncode(mToken) & "'," & vbCrLf
-            JSSXBeginOptions = JSSXBeginOptions + "           rid: '" & GetInitialRID() & "'," & vbCrLf
-            JSSXBeginOptions = JSSXBeginOptions + "           domain: '" & System.Web.HttpUtility.JavaScriptStringEncode(mXMPPDomain) & "'," & vbCrLf
+            JSXCBeginOptions = JSXCBeginOptions + "           sid: '" & System.Web.HttpUtility.JavaScriptStringEncode(mToken) & "'," & vbCrLf
+            JSXCBeginOptions = JSXCBeginOptions + "           rid: '" & GetInitialRID() & "'," & vbCrLf
+            JSXCBeginOptions = JSXCBeginOptions + "           domain: '" & System.Web.HttpUtility.JavaScriptStringEncode(mXMPPDomain) & "'," & vbCrLf
         End If
 
-        JSSXBeginOptions = JSSXBeginOptions + "           overwrite: true" + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "       }," + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "       checkFlash: false," + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "       loginForm: {" + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "           enable: false" + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "       }" + vbCrLf
-        JSSXBeginOptions = JSSXBeginOptions + "   });" + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "           overwrite: true" + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "       }," + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "       checkFlash: false," + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "       loginForm: {" + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "           enable: false" + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "       }" + vbCrLf
+        JSXCBeginOptions = JSXCBeginOptions + "   });" + vbCrLf
         If (bConference) Then
-            JSSXBeginOptions = JSSXBeginOptions + "jsxc.start('" & System.Web.HttpUtility.JavaScriptStringEncode(mXMPPJID) & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(mPassword) & "');"
+            JSXCBeginOptions = JSXCBeginOptions + "jsxc.start('" & System.Web.HttpUtility.JavaScriptStringEncode(mXMPPJID) & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(mPassword) & "');"
         End If
 
     End Function
