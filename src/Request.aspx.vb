@@ -50,19 +50,17 @@ Partial Public Class Request
                     Case "SET-CONTACT"
                         Dim Result As WebRequest.RequestResult = WebRequest.RequestResult.Success
 
-                        Dim Option1 As String
-                        Dim Option2 As String
+                        Dim ContactId As String
+                        Dim RequestOptions As String
 
                         ' Only the PHOTO option does any work. Other options, or a missing ID,
                         ' still reply with Success.
-                        Option2 = Me.ParseRequestArgument("Options", SessionValidation.ArgumentShape.None, "")
-                        If Not String.IsNullOrEmpty(Option2) Then
-                            Select Case Option2.ToUpper
+                        RequestOptions = Me.ParseRequestArgument("Options", SessionValidation.ArgumentShape.None, "")
+                        If Not String.IsNullOrEmpty(RequestOptions) Then
+                            Select Case RequestOptions.ToUpper
                                 Case "PHOTO"
-                                    Option1 = Me.ParseRequestArgument("ID", SessionValidation.ArgumentShape.MsgField, "")
-                                    If Not String.IsNullOrEmpty(Option1) Then
-                                        Dim OpenID As Long
-
+                                    ContactId = Me.ParseRequestArgument("ID", SessionValidation.ArgumentShape.MsgField, "")
+                                    If Not String.IsNullOrEmpty(ContactId) Then
                                         Dim Contact As New StoreItem
                                         Contact.Postoffice = Me.AuthenticatedUser.Postoffice
                                         Contact.Mailbox = Me.AuthenticatedUser.Mailbox
@@ -73,21 +71,21 @@ Partial Public Class Request
                                             Contact.Folder = "\Contacts"
                                         End If
                                         Contact.MessageClass = 1
-                                        Dim result2 As Integer = 0
+                                        Dim ItemResult As Integer = 0
                                         ' A non-zero result means the folder opened. CloseFolder
                                         ' runs only on that path.
-                                        result2 = Contact.OpenFolder(1)
-                                        If result2 <> 0 Then
+                                        ItemResult = Contact.OpenFolder(1)
+                                        If ItemResult <> 0 Then
                                             Try
-                                                result2 = Contact.SelectItem(Option1)
+                                                ItemResult = Contact.SelectItem(ContactId)
                                             Catch ex As Exception
-                                                ' If SelectItem throws, Option1 becomes "0" and no
+                                                ' If SelectItem throws, ContactId becomes "0" and no
                                                 ' photo is written: the reply is Failure.
-                                                Option1 = CStr(0)
-                                                result2 = 0
+                                                ContactId = "0"
+                                                ItemResult = 0
                                                 Result = WebRequest.RequestResult.Failure
                                             End Try
-                                            If result2 = 1 Then
+                                            If ItemResult = 1 Then
                                                 ' The photo comes either as an uploaded file or as
                                                 ' an imageData form field.
                                                 If Me.Request.Files.Count > 0 Then
@@ -104,7 +102,7 @@ Partial Public Class Request
                                                             ' CRLF.
                                                             strImage = String.Concat(vbCrLf, " ", Replace(strImage, vbCrLf, vbCrLf & " "), vbCrLf)
 
-                                                            OpenID = Contact.SetProperty(Option1, "PR_ATTACHMENT_CONTACTPHOTO", strImage, -1)
+                                                            Contact.SetProperty(ContactId, "PR_ATTACHMENT_CONTACTPHOTO", strImage, -1)
                                                         End Using
                                                     Catch ex As Exception
                                                         ' A read or encode failure sets Failure, but Save
@@ -121,7 +119,7 @@ Partial Public Class Request
                                                     Dim imageDataParts() As String = imageData.Split(",")
                                                     If imageDataParts.Length() = 2 Then
                                                         Dim strImage As String = imageDataParts(1)
-                                                        OpenID = Contact.SetProperty(Option1, "PR_ATTACHMENT_CONTACTPHOTO", strImage, -1)
+                                                        Contact.SetProperty(ContactId, "PR_ATTACHMENT_CONTACTPHOTO", strImage, -1)
                                                     End If
                                                     Contact.Save(1)
                                                 End If
