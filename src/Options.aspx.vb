@@ -52,41 +52,41 @@ Partial Public Class MobileOptionsPage
 
         For Each tz As KeyValuePair(Of String, String) In timezones
             Try
-                Dim optionOther As SelectOption = DirectCast(Me.LoadControl("Controls/SelectOption.ascx"), SelectOption)
-                optionOther.Text = tz.Key
-                optionOther.Value = tz.Value
-                optionOther.Selected = IIf(tz.Value = configuredTimeZone, True, False)
-                Timezone.Options.Add(optionOther)
+                Dim timeZoneOption As SelectOption = DirectCast(Me.LoadControl("Controls/SelectOption.ascx"), SelectOption)
+                timeZoneOption.Text = tz.Key
+                timeZoneOption.Value = tz.Value
+                timeZoneOption.Selected = (tz.Value = configuredTimeZone)
+                Timezone.Options.Add(timeZoneOption)
             Catch ex As Exception
 
             End Try
         Next
 
-        Dim o1 As SelectOption
-        o1 = DirectCast(Me.LoadControl("Controls/SelectOption.ascx"), SelectOption)
-        o1.Text = "Default"
-        o1.Value = ""
-        o1.Selected = IIf(configuredCulture = "", True, False)
-        dlCulture.Options.Add(o1)
+        Dim defaultCultureOption As SelectOption
+        defaultCultureOption = DirectCast(Me.LoadControl("Controls/SelectOption.ascx"), SelectOption)
+        defaultCultureOption.Text = "Default"
+        defaultCultureOption.Value = ""
+        defaultCultureOption.Selected = (configuredCulture = "")
+        dlCulture.Options.Add(defaultCultureOption)
 
         Dim cultureList As SortedDictionary(Of String, String) = GetCultureList()
 
         ' Load the cultures
-        For Each tz As KeyValuePair(Of String, String) In cultureList
+        For Each culture As KeyValuePair(Of String, String) In cultureList
             Try
 
-                Dim option1 As SelectOption = DirectCast(Me.LoadControl("Controls/SelectOption.ascx"), SelectOption)
-                option1.Text = tz.Key
-                option1.Value = tz.Value
-                option1.Selected = IIf(tz.Value = configuredCulture, True, False)
-                dlCulture.Options.Add(option1)
+                Dim cultureOption As SelectOption = DirectCast(Me.LoadControl("Controls/SelectOption.ascx"), SelectOption)
+                cultureOption.Text = culture.Key
+                cultureOption.Value = culture.Value
+                cultureOption.Selected = (culture.Value = configuredCulture)
+                dlCulture.Options.Add(cultureOption)
             Catch ex As Exception
 
             End Try
         Next
 
         Dim deviceTypeCookie As HttpCookie = Me.Request.Cookies("MEWebMail-DeviceType")
-        AlwaysUseMobileWebMail.Checked = If(deviceTypeCookie IsNot Nothing AndAlso deviceTypeCookie.Item("DeviceType") = "Mobile", True, False)
+        AlwaysUseMobileWebMail.Checked = (deviceTypeCookie IsNot Nothing AndAlso deviceTypeCookie.Item("DeviceType") = "Mobile")
 
         AlwaysUseMobileWebMail.Visible = AlwaysUseMobileWebMail.Checked
 
@@ -184,7 +184,7 @@ Partial Public Class MobileOptionsPage
                         Dim senderOption As SelectOption = DirectCast(Me.LoadControl("Controls/SelectOption.ascx"), SelectOption)
                         senderOption.Text = strAddress
                         senderOption.Value = strAddress
-                        senderOption.Selected = IIf(strAddress = Me.DefaultSender, True, False)
+                        senderOption.Selected = (strAddress = Me.DefaultSender)
                         SenderAddress.Options.Add(senderOption)
                     End If
 
