@@ -40,7 +40,6 @@ Public Class AppointmentList
             cultureCode = Administration.Localization.GetCultureCodeFromLangId(Session("lang"))
         End If
 
-        Dim origCulture = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(cultureCode, False)
 
         StartDate.Label = GetText("[ME_TXT-StartDate]", True)

@@ -88,11 +88,11 @@ Public Class Login
                     result = VerifyAccessToken(Request, Response, SitePostoffice, Session)
                     If Not String.IsNullOrEmpty(result) Then
                         Dim parts As String() = Split(result, "@")
-                        Dim userIdsource As New User
-                        userIdsource.AuthenticatedSource = User.AuthenticatedSources.AccessToken
-                        userIdsource.Mailbox = parts(0)
-                        userIdsource.Postoffice = parts(1)
-                        AuthenticatedUser = userIdsource
+                        Dim TokenUser As New User
+                        TokenUser.AuthenticatedSource = User.AuthenticatedSources.AccessToken
+                        TokenUser.Mailbox = parts(0)
+                        TokenUser.Postoffice = parts(1)
+                        AuthenticatedUser = TokenUser
                     End If
                     ' Response.End stops the page here, so token checks never render the language
                     ' list or labels.

@@ -85,7 +85,6 @@ Partial Public Class MessageList
         ' Saved so that later requests without a Folder argument reopen the same folder.
         Session("CurrentFolder") = CurrentFolderRelativePath
 
-        Dim sOffset As String = Session("Offset")
         Session("Offset") = UserUtcOffset
 
 

@@ -29,8 +29,6 @@ Public Class NotesDataSource
                 Dim NewNote As New NoteData
                 NewNote.Id = Row.Item("MessageID")
 
-                Dim mailMessage As New MailMessages
-
                 Try
                     NewNote.Subject = MailMessages.WebPrep_Subject(Row.Item("Subject"))
                     PriraTo.TransferEncoding.EncodeXMLString(NewNote.Subject)

@@ -30,8 +30,7 @@ Public Class TasksDataSource
         aTaskList.RelativeFolderPath = "\Tasks"
 
         Dim TaskView As DataView = aTaskList.ListTasks(0)
-        Dim Msg As CylaTia.Messages.MailMessages
-        Dim i As Integer
+        Dim StatusCode As Integer
         Dim DetailSet As TaskData
         ' An IndexResult of 0 skips the loop, so the caller gets an empty list rather than
         ' Nothing.
@@ -40,11 +39,10 @@ Public Class TasksDataSource
             For Each Data As DataRowView In TaskView
                 DetailSet = New TaskData
                 DetailSet.Id = CStr(Data("MessageID"))
-                Msg = New CylaTia.Messages.MailMessages
                 DetailSet.DisplayName = CylaTia.Messages.MailMessages.WebPrep_Subject(CStr(Data("Subject")))
-                i = CInt(Data("Status"))
+                StatusCode = CInt(Data("Status"))
                 ' Only codes 0 to 4 have a text here. Any other code leaves Status unset.
-                Select Case i
+                Select Case StatusCode
                     Case 0
                         DetailSet.Status = "Not Started"
                     Case 1
