@@ -16,14 +16,14 @@ Public Class AppointmentsDataSource
 
         Dim startDateUTC = DateTime.SpecifyKind(startDateTime, DateTimeKind.Utc)
         startDateTime = New DateTime(startDateUTC.Year, startDateUTC.Month, startDateUTC.Day, 0, 0, 0)
-        Dim startDateLocal = startDateTime.ToUniversalTime()
+        Dim rangeStart = startDateTime.ToUniversalTime()
 
         Dim endDateUTC = DateTime.SpecifyKind(endDateTime, DateTimeKind.Utc)
         endDateTime = New DateTime(endDateUTC.Year, endDateUTC.Month, endDateUTC.Day, 0, 0, 0)
-        Dim endDateLocal = endDateTime.ToUniversalTime()
+        Dim rangeEnd = endDateTime.ToUniversalTime()
 
         Dim fb As New FreeBusy()
-        Dim appointments = fb.GetAppointmentOccurrencesForRange(AuthenticatedUser.Postoffice, AuthenticatedUser.Mailbox, startDateLocal, endDateLocal, 0, "Calendar")
+        Dim appointments = fb.GetAppointmentOccurrencesForRange(AuthenticatedUser.Postoffice, AuthenticatedUser.Mailbox, rangeStart, rangeEnd, 0, "Calendar")
 
         Dim mailboxTimeZone As String
         Using mailbox As New Administration.Mailbox()
@@ -37,26 +37,26 @@ Public Class AppointmentsDataSource
 
         For Each fbItem In appointments
 
-            Dim obj As New AppointmentData()
+            Dim appointment As New AppointmentData()
 
-            obj.Id = fbItem.Id
-            obj.DisplayName = fbItem.Subject
-            obj.Location = fbItem.Location
+            appointment.Id = fbItem.Id
+            appointment.DisplayName = fbItem.Subject
+            appointment.Location = fbItem.Location
 
             If (timeZone IsNot Nothing) Then
                 offset = -1.0 * timeZone.GetUtcOffset(fbItem.AppointmentStartDate, DateTimeKind.Utc).TotalMinutes
             End If
 
-            obj.StartTime = modTime.ApplyTimeZoneOffsetToDate(fbItem.AppointmentStartDate, "", offset)
+            appointment.StartTime = modTime.ApplyTimeZoneOffsetToDate(fbItem.AppointmentStartDate, "", offset)
 
             If (timeZone IsNot Nothing) Then
                 offset = -1.0 * timeZone.GetUtcOffset(fbItem.AppointmentEndDate, DateTimeKind.Utc).TotalMinutes
             End If
 
-            obj.EndTime = modTime.ApplyTimeZoneOffsetToDate(fbItem.AppointmentEndDate, "", offset)
-            obj.AllDay = fbItem.AllDayEvent
+            appointment.EndTime = modTime.ApplyTimeZoneOffsetToDate(fbItem.AppointmentEndDate, "", offset)
+            appointment.AllDay = fbItem.AllDayEvent
 
-            items.Add(obj)
+            items.Add(appointment)
         Next
 
         Return items

@@ -134,7 +134,7 @@ Public Class MessagesDataSource
         Dim IndexMode As Integer = Mailbox.GetIndexMode
 
         Dim bSearchChanged As Boolean
-        Dim lItemCount As Long = 0
+        Dim lListedFromStore As Long = 0
 
         ' The search comparison is taken from the cache before any clearing below.
         bSearchChanged = HasSearchChanged(Cache, SearchFieldInt, SearchCriteria)
@@ -195,7 +195,7 @@ Public Class MessagesDataSource
                 Cache.SearchCriteria = SearchCriteria
                 Cache.SearchField = SearchFieldInt
 
-                lItemCount = 1
+                lListedFromStore = 1
             Else
                 ' Reload when there is no cached view, when the sort column contains "Size"
                 ' (case-insensitive), or when the search changed.
@@ -217,18 +217,18 @@ Public Class MessagesDataSource
 
                     'UserInfo, we just call this to reestimate the mailbox size
                     Mailbox.ListMessages("")
-                    lItemCount = 1
+                    lListedFromStore = 1
                 Else
                     'If we don't need to reload it's because we've already gone to the trouble of sorting it
                     ' return the copy now sorted in the cache
                     ItemData = Data
-                    lItemCount = 0
+                    lListedFromStore = 0
                 End If
             End If
 
             ' The owner is stamped only after a reload, so the cached view is always tagged
             ' with the user it was listed for.
-            If lItemCount = 1 Then
+            If lListedFromStore = 1 Then
                 Cache.Postoffice = AuthenticatedUser.Postoffice
                 Cache.Mailbox = AuthenticatedUser.Mailbox
             End If
@@ -240,13 +240,13 @@ Public Class MessagesDataSource
             End If
 
             If ItemData Is Nothing Then
-                lItemCount = 0
+                lListedFromStore = 0
             Else
-                lItemCount = 1
+                lListedFromStore = 1
             End If
         End If
 
-        Return lItemCount
+        Return lListedFromStore
     End Function
 
     Private Function HasSearchChanged(ByVal Cache As MessageListCache, ByVal SearchFieldInt As Integer, ByVal SearchCriteria As String) As Boolean
