@@ -80,16 +80,15 @@ Public MustInherit Class ItemDetailsPage
         Me.Item.CloseFolder()
 
         'Send notification
-        Dim success As Integer
         Dim oNotifier As Connections.Notify
         Dim sAction As String = IIf(bCreationMode, "ADD", "MOD")
         oNotifier = New Connections.Notify
         Dim sRes As String = oNotifier.BuildGenericResponseHeader(sAction, "MSG", Me.AuthenticatedUser.Postoffice, _
                                                           Me.AuthenticatedUser.Mailbox, Me.FolderName, _
                                                           "", oNotifier.FormatDelimitedMessageList(Me.ItemId, ","))
-        success = oNotifier.SendToAllClients(Me.AuthenticatedUser.Postoffice, Me.AuthenticatedUser.Mailbox, Me.FolderName, _
+        oNotifier.SendToAllClients(Me.AuthenticatedUser.Postoffice, Me.AuthenticatedUser.Mailbox, Me.FolderName, _
                                              "WEBMAIL", _
-                                             sRes, (sRes.Length))
+                                             sRes, sRes.Length)
 
         ' Redirect ends the response, so nothing after it runs.
         Me.Response.Redirect(Me.ListPage)
@@ -102,16 +101,15 @@ Public MustInherit Class ItemDetailsPage
         Me.Item.CloseFolder()
 
         'Send notification
-        Dim success As Integer
         Dim oNotifier As Connections.Notify
         Dim sAction As String = "DEL"
         oNotifier = New Connections.Notify
         Dim sRes As String = oNotifier.BuildGenericResponseHeader(sAction, "MSG", Me.AuthenticatedUser.Postoffice, _
                                                           Me.AuthenticatedUser.Mailbox, Me.FolderName, _
                                                           "", oNotifier.FormatDelimitedMessageList(Me.ItemId, ","))
-        success = oNotifier.SendToAllClients(Me.AuthenticatedUser.Postoffice, Me.AuthenticatedUser.Mailbox, Me.FolderName, _
+        oNotifier.SendToAllClients(Me.AuthenticatedUser.Postoffice, Me.AuthenticatedUser.Mailbox, Me.FolderName, _
                                              "WEBMAIL", _
-                                             sRes, (sRes.Length))
+                                             sRes, sRes.Length)
 
         Me.Response.Redirect(Me.ListPage)
     End Sub
